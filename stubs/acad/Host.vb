@@ -18,10 +18,9 @@ Module Host
 		Dim commandObjects As New Dictionary(Of Type, Object)
 		Dim command = Console.ReadLine()?.Trim()
 		Do Until command Is Nothing OrElse command.ToUpper() = "QUIT"
-			Dim name = command
 			Dim method = plugin.GetTypes().SelectMany(Function(t) t.GetMethods()).FirstOrDefault(
 				Function(m) m.GetCustomAttributes(Of CommandMethodAttribute)().Any(
-					Function(a) String.Equals(a.GlobalName, name, StringComparison.OrdinalIgnoreCase)))
+					Function(a) String.Equals(a.GlobalName, command, StringComparison.OrdinalIgnoreCase)))
 			If method Is Nothing Then
 				Console.WriteLine("Unknown command: ""{0}""", command)
 			Else
