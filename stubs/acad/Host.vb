@@ -15,10 +15,11 @@ Module Host
 		For Each application In applications
 			application.Initialize()
 		Next
+		Dim methods = plugin.GetTypes().SelectMany(Function(t) t.GetMethods()).ToList()
 		Dim commandObjects As New Dictionary(Of Type, Object)
 		Dim command = Console.ReadLine()?.Trim()
 		Do Until command Is Nothing OrElse command.ToUpper() = "QUIT"
-			Dim method = plugin.GetTypes().SelectMany(Function(t) t.GetMethods()).FirstOrDefault(
+			Dim method = methods.FirstOrDefault(
 				Function(m) m.GetCustomAttributes(Of CommandMethodAttribute)().Any(
 					Function(a) String.Equals(a.GlobalName, command, StringComparison.OrdinalIgnoreCase)))
 			If method Is Nothing Then
