@@ -86,14 +86,17 @@ Namespace Autodesk.AutoCAD.Interop
 		End Sub
 	End Class
 
+	''' <summary>The drawing's named selection sets: a name is taken until its set is deleted.</summary>
 	Public Class AcadSelectionSets
 		Private ReadOnly owner As AcadDocument
+		Friend ReadOnly Names As New HashSet(Of String)
 		Public Sub New(owner As AcadDocument)
 			Me.owner = owner
 		End Sub
 
 		Public Function Add(name As String) As AcadSelectionSet
-			Return New AcadSelectionSet(owner)
+			If Not Names.Add(name) Then Throw New ArgumentException("The drawing already has a selection set named " & name)
+			Return New AcadSelectionSet(owner, name)
 		End Function
 	End Class
 
@@ -101,8 +104,14 @@ Namespace Autodesk.AutoCAD.Interop
 	Public Class AcadSelectionSet
 		Inherits List(Of Common.AcadEntity)
 		Private ReadOnly owner As AcadDocument
-		Public Sub New(owner As AcadDocument)
+		Private ReadOnly name As String
+		Public Sub New(owner As AcadDocument, name As String)
 			Me.owner = owner
+			Me.name = name
+		End Sub
+
+		Public Sub Delete()
+			owner.SelectionSets.Names.Remove(name)
 		End Sub
 
 		Public Sub [Select](mode As Common.AcSelect)
