@@ -68,6 +68,7 @@ Public Class clsSelectedItems
 				Catch
 					log.Error("This is the crash: '{0}'", Err.Description)
 				End Try
+				ss.Delete()
 			End Using
 		Catch ex As System.Exception
 			log.Error(Err.Description)

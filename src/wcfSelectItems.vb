@@ -54,9 +54,11 @@ Public Class wcfSelectItems
 				Catch
 					log.Error("This is the crash: '{0}'", Err.Description)
 				End Try
+				ss.Delete()
 			End Using
 		Catch ex As System.Exception
 			log.Error(Err.Description)
+			Throw
 		End Try
 	End Sub
 

@@ -33,6 +33,8 @@ Public Class PluginTests
 		Dim plugin = Load(New Document("AcDbLine", "AcDbCircle", "AcDbArc"), "47201")
 		Dim factory = Client("47201")
 		factory.CreateChannel().SelectItems()
+		console.GetStringBuilder().Clear()
+		factory.CreateChannel().SelectItems()
 		Assert.Contains("Alert: We have a selection of size = 3", console.ToString())
 		Assert.Contains("SelectItems", New Net.WebClient().DownloadString("http://127.0.0.1:47201/ISelectItems?wsdl"))
 		plugin.Terminate()
@@ -56,7 +58,10 @@ Public Class PluginTests
 	<Fact>
 	Public Sub DoSelectionLogsTheCountAndEachObjectName()
 		Core.Application.DocumentManager.MdiActiveDocument = New Document("AcDbLine", "AcDbCircle")
-		Call New clsSelectedItems().DoSelection_Method()
+		Dim plugin As New clsSelectedItems()
+		plugin.DoSelection_Method()
+		log.Logs.Clear()
+		plugin.DoSelection_Method()
 		Assert.Equal({"Info This is OK", "Trace We have a selection of size = 2", "Trace AcDbLine", "Trace AcDbCircle"}, log.Logs)
 	End Sub
 
