@@ -98,8 +98,7 @@ Public Class clsSelectedItems
 	End Sub
 
 	Private Shared Function CreateNewHttpBinding(ByVal name As String) As ServiceModel.WSHttpBinding
-		Dim _HttpBinding As New ServiceModel.WSHttpBinding()
-		Dim _binding = _HttpBinding
+		Dim _binding As New ServiceModel.WSHttpBinding()
 		_binding.Name = name
 		_binding.OpenTimeout = New TimeSpan(0, 1, 0)
 		_binding.ReceiveTimeout = New TimeSpan(0, 10, 0)
@@ -127,7 +126,7 @@ Public Class clsSelectedItems
 		_binding.Security.Transport.ClientCredentialType = ServiceModel.HttpClientCredentialType.None
 		_binding.Security.Message.ClientCredentialType = ServiceModel.MessageCredentialType.None
 
-		Return _HttpBinding
+		Return _binding
 	End Function
 
 
