@@ -106,14 +106,14 @@ Public Class clsSelectedItems
 		_binding.BypassProxyOnLocal = False
 		_binding.TransactionFlow = False
 		_binding.HostNameComparisonMode = ServiceModel.HostNameComparisonMode.StrongWildcard
-		' 2147483647 is Int32.MaxValue, so message and pool sizes are in effect unlimited.
-		_binding.MaxBufferPoolSize = 2147483647
-		_binding.MaxReceivedMessageSize = 2147483647
+		' Integer.MaxValue leaves message and pool sizes in effect unlimited.
+		_binding.MaxBufferPoolSize = Integer.MaxValue
+		_binding.MaxReceivedMessageSize = Integer.MaxValue
 		_binding.MessageEncoding = ServiceModel.WSMessageEncoding.Text
 		_binding.TextEncoding = System.Text.Encoding.UTF8
 		_binding.UseDefaultWebProxy = True
 		_binding.AllowCookies = False
-		_binding.ReaderQuotas.MaxStringContentLength = 2147483647
+		_binding.ReaderQuotas.MaxStringContentLength = Integer.MaxValue
 		_binding.ReaderQuotas.MaxDepth = 12
 		_binding.ReaderQuotas.MaxArrayLength = 16384
 		_binding.ReaderQuotas.MaxBytesPerRead = 4096
