@@ -77,9 +77,9 @@ Public Class clsSelectedItems
 
 	' Don't want a starter app to host this 
 	Public Sub hostService(ByVal _hostIP As String, _port As String)
-		Dim scheme As String = String.Format("{0}://{1}:{2}/{3}", m_DefaultProtocol, _hostIP, _port, m_DefaultService)
+		Dim address As String = String.Format("{0}://{1}:{2}/{3}", m_DefaultProtocol, _hostIP, _port, m_DefaultService)
 		Try
-			Dim hostUri As Uri = New Uri(scheme)
+			Dim hostUri As Uri = New Uri(address)
 			Dim serviceType As Type = GetType(wcfSelectItems)
 			m_serviceHost = New ServiceModel.ServiceHost(serviceType, New Uri() {hostUri})
 			Dim binding As ServiceModel.WSHttpBinding = CreateNewHttpBinding(GetType(wcfSelectItems).FullName)
@@ -94,7 +94,7 @@ Public Class clsSelectedItems
 		End Try
 		' Open is outside the Try, so a failure to open reaches Initialize.
 		m_serviceHost.Open()
-		log.Info("Listening on {0}", scheme)
+		log.Info("Listening on {0}", address)
 	End Sub
 
 	Private Shared Function CreateNewHttpBinding(ByVal name As String) As ServiceModel.WSHttpBinding
